@@ -61,27 +61,13 @@ static CURLcode run(HANDLE *h, const char *dir, const char *name, void (*setup)(
 }
 
 static HANDLE *connection(int handle) {
-    return handle > 0 && handle < 256 && handles[handle] && handles[handle]->curl ? handles[handle] : NULL;
+    if (handle > 0 && handle < 256 && handles[handle] && handles[handle]->curl) return handles[handle];
+    errno = 6;
+    return NULL;
 }
 
 int InternetOpenA(const char *agent, int access, const char *proxy, const char *bypass, int flags) {
     return new_handle();
-}
-
-int InternetConnectA(int session, const char *server, unsigned short port, const char *user, const char *password,
-                     int service, int flags, int context) {
-    int handle = new_handle();
-    if (!handle) return 0;
-    HANDLE *h = handles[handle];
-    h->curl = curl_easy_init();
-    snprintf(h->url, sizeof h->url, "ftp://%s:%d/", server, port ? port : 21);
-    snprintf(h->userpwd, sizeof h->userpwd, "%s:%s", user, password);
-    CURLcode result = run(h, "", "", NULL, NULL);
-    if (result == CURLE_OK) return handle;
-    curl_easy_cleanup(h->curl);
-    free(h);
-    handles[handle] = NULL;
-    return fail(result);
 }
 
 int InternetCloseHandle(int handle) {
@@ -94,9 +80,23 @@ int InternetCloseHandle(int handle) {
     return 1;
 }
 
+int InternetConnectA(int session, const char *server, unsigned short port, const char *user, const char *password,
+                     int service, int flags, int context) {
+    int handle = new_handle();
+    if (!handle) return 0;
+    HANDLE *h = handles[handle];
+    h->curl = curl_easy_init();
+    snprintf(h->url, sizeof h->url, "ftp://%s:%d/", server, port ? port : 21);
+    snprintf(h->userpwd, sizeof h->userpwd, "%s:%s", user, password);
+    CURLcode result = run(h, "", "", NULL, NULL);
+    if (result == CURLE_OK) return handle;
+    InternetCloseHandle(handle);
+    return fail(result);
+}
+
 int FtpSetCurrentDirectoryA(int handle, const char *directory) {
     HANDLE *h = connection(handle);
-    if (!h) { errno = 6; return 0; }
+    if (!h) return 0;
     char dir[1024], part[1024];
     strcpy(dir, *directory == '/' || *directory == '\\' ? "" : h->cwd);
     for (const char *p = directory; *p; p += strcspn(p, "/\\"), p += *p != 0) {
@@ -113,30 +113,29 @@ int FtpSetCurrentDirectoryA(int handle, const char *directory) {
 
 static void download(CURL *curl, void *file) { curl_easy_setopt(curl, CURLOPT_WRITEDATA, file); }
 
-int FtpGetFileA(int handle, const char *remote, const char *local, int failIfExists, int attributes, int flags, int context) {
-    HANDLE *h = connection(handle);
-    if (!h) { errno = 6; return 0; }
-    FILE *file = fopen(local, "wb");
-    if (!file) return 0;
-    CURLcode result = run(h, h->cwd, remote, download, file);
-    fclose(file);
-    if (result) { remove(local); return fail(result); }
-    return 1;
-}
-
 static void upload(CURL *curl, void *file) {
     curl_easy_setopt(curl, CURLOPT_UPLOAD, 1L);
     curl_easy_setopt(curl, CURLOPT_READDATA, file);
 }
 
-int FtpPutFileA(int handle, const char *local, const char *remote, int flags, int context) {
+/* Moves the remote file of the current folder to or from the local file, opened with mode. */
+static int transfer(int handle, const char *remote, const char *local, const char *mode, void (*setup)(CURL *, void *)) {
     HANDLE *h = connection(handle);
-    if (!h) { errno = 6; return 0; }
-    FILE *file = fopen(local, "rb");
+    if (!h) return 0;
+    FILE *file = fopen(local, mode);
     if (!file) return 0;
-    CURLcode result = run(h, h->cwd, remote, upload, file);
+    CURLcode result = run(h, h->cwd, remote, setup, file);
     fclose(file);
+    if (result && *mode == 'w') remove(local);
     return result ? fail(result) : 1;
+}
+
+int FtpGetFileA(int handle, const char *remote, const char *local, int failIfExists, int attributes, int flags, int context) {
+    return transfer(handle, remote, local, "wb", download);
+}
+
+int FtpPutFileA(int handle, const char *local, const char *remote, int flags, int context) {
+    return transfer(handle, remote, local, "rb", upload);
 }
 
 static void commands(CURL *curl, void *list) {
@@ -146,7 +145,7 @@ static void commands(CURL *curl, void *list) {
 
 static int command(int handle, const char *first, const char *second) {
     HANDLE *h = connection(handle);
-    if (!h) { errno = 6; return 0; }
+    if (!h) return 0;
     struct curl_slist *list = curl_slist_append(NULL, first);
     if (second) list = curl_slist_append(list, second);
     CURLcode result = run(h, h->cwd, "", commands, list);
@@ -192,7 +191,7 @@ static void listing(CURL *curl, void *file) {
 
 int FtpFindFirstFileA(int handle, const char *pattern, FIND_DATA *data, int flags, int context) {
     HANDLE *h = connection(handle);
-    if (!h) { errno = 6; return 0; }
+    if (!h) return 0;
     int find = new_handle();
     if (!find) return 0;
     size_t size;
