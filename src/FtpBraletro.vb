@@ -82,6 +82,7 @@ Module FtpBraletro
 
             Dim request As WebRequest = WebRequest.Create(url)
             request.Method = "HEAD"
+            request.Credentials = req.Credentials
 
             Using response As WebResponse = request.GetResponse()
                 contentLength = response.ContentLength
@@ -116,7 +117,7 @@ Module FtpBraletro
         FtpError = False
         If bActiveSession = True Then
             rcd(DirRem, Servidor, FtpError, True)
-            If FtpGetFile(hConnection, FicRem, FicLoc, False, &H80000000, dwType, 0) = False Then
+            If FtpError = False AndAlso FtpGetFile(hConnection, FicRem, FicLoc, False, &H80000000, dwType, 0) = False Then
                 FtpError = True
                 lError = Err.LastDllError
                 ErrorOut(lError, "FtpGetFile", "Archivo remoto " & DirRem & "/" & FicRem & " no encontrado o no tiene permiso para grabar en " & FicLoc)
@@ -227,6 +228,10 @@ Module FtpBraletro
             ConectaFtp(h, u, p, Conexion_Abierta, True)
         End If
         If Len(StrDirectory) > 0 Then rcd(StrDirectory, Servidor, FtpError)
+        If FtpError Then
+            If Desconectar Then Desconecta()
+            Return Nothing
+        End If
         wfd.cFileName = New String(Chr(0), 260)
         hEnum = FtpFindFirstFile(hConnection, "*.*", wfd, 0&, 0&)
         lError = Err.LastDllError

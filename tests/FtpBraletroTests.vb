@@ -96,6 +96,10 @@ Public Class FtpBraletroTests
         Get_Fic("no_existe.txt", "bajado.txt", servidor, "/", fallo)
         Assert.True(fallo)
         Assert.Contains("FtpGetFile Err: 12003550", File.ReadAllText(registro))
+        File.WriteAllText("bajado.txt", "local")
+        Get_Fic("bajar.txt", "bajado.txt", servidor, "/no_hay", fallo)
+        Assert.True(fallo)
+        Assert.Equal("local", File.ReadAllText("bajado.txt"))
     End Sub
 
     <Fact>
@@ -106,6 +110,8 @@ Public Class FtpBraletroTests
         Directory.CreateDirectory(Remoto("lista/b"))
         Dim nombres = ftp_dir(True, "/lista", servidor, False, fallo).Cast(Of String).OrderBy(Function(n) n)
         Assert.Equal({"a.txt", "b"}, nombres)
+        Assert.Null(ftp_dir(True, "/no_hay", servidor, False, fallo))
+        Assert.True(fallo)
         Assert.Null(ftp_dir(True, "/vacia", servidor, False, fallo))
     End Sub
 
@@ -141,6 +147,21 @@ Public Class FtpBraletroTests
         Remoto("tamano.txt", "12345")
         Assert.Equal(5, Ftp_Fichero_Tamaño(servidor & ":8021", "tv", "tv", "/tamano.txt"))
         Assert.Equal(-1, Ftp_Fichero_Tamaño(servidor & ":8021", "tv", "tv", "/no_hay.txt"))
+        Using oyente As New Net.HttpListener()
+            oyente.Prefixes.Add("http://127.0.0.1:8022/")
+            oyente.Start()
+            Task.Run(Sub()
+                         Do
+                             Dim contexto = oyente.GetContext()
+                             Dim autenticado = contexto.Request.Headers("Authorization") = "Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("tv:tv"))
+                             contexto.Response.StatusCode = If(autenticado, 200, 401)
+                             contexto.Response.AddHeader("WWW-Authenticate", "Basic")
+                             contexto.Response.ContentLength64 = 5
+                             contexto.Response.Close()
+                         Loop
+                     End Sub)
+            Assert.Equal(5, Ftp_Fichero_Tamaño(servidor & ":8022", "tv", "tv", "/tamano.txt"))
+        End Using
     End Sub
 
     <Fact>
