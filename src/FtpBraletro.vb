@@ -222,9 +222,9 @@ Module FtpBraletro
             Dim h As String
             Dim u As String
             Dim p As String
-            h = "ftp.proveedor.example"
-            u = "usuario@proveedor.example"
-            p = "<FTP_PASSWORD>"
+            h = ConfigurationManager.AppSettings("FtpServidor")
+            u = ConfigurationManager.AppSettings("FtpUsuario")
+            p = ConfigurationManager.AppSettings("FtpPassword")
             ConectaFtp(h, u, p, Conexion_Abierta, True)
         End If
         If Len(StrDirectory) > 0 Then rcd(StrDirectory, Servidor, FtpError)
@@ -329,9 +329,9 @@ Module FtpBraletro
             Dim h As String
             Dim u As String
             Dim p As String
-            h = "ftp.proveedor.example"
-            u = "usuario@proveedor.example"
-            p = "<FTP_PASSWORD>"
+            h = ConfigurationManager.AppSettings("FtpServidor")
+            u = ConfigurationManager.AppSettings("FtpUsuario")
+            p = ConfigurationManager.AppSettings("FtpPassword")
             ConectaFtp(h, u, p, hconexion, True)
         End If
         If pszDir = "" Then
@@ -375,9 +375,9 @@ Module FtpBraletro
             Dim h As String
             Dim u As String
             Dim p As String
-            h = "ftp.proveedor.example"
-            u = "usuario@proveedor.example"
-            p = "<FTP_PASSWORD>"
+            h = ConfigurationManager.AppSettings("FtpServidor")
+            u = ConfigurationManager.AppSettings("FtpUsuario")
+            p = ConfigurationManager.AppSettings("FtpPassword")
             ConectaFtp(h, u, p, Conexion_Abierta, True)
         End If
 

@@ -134,6 +134,10 @@ Public Class FtpBraletroTests
         Remoto("borrar.txt", "b")
         ftp_borra("/", "borrar.txt", servidor)
         Assert.False(File.Exists(Remoto("borrar.txt")))
+        Desconecta()
+        Remoto("borrar.txt", "b")
+        ftp_borra("/", "borrar.txt", servidor)
+        Assert.False(File.Exists(Remoto("borrar.txt")))
     End Sub
 
     <Fact>
