@@ -72,7 +72,7 @@ Module FtpBraletro
 
     End Sub
 
-    Public Function Ftp_Fichero_Tamaño(Servidor As String, Usuario As String, Password As String, Fichero As String) As Integer
+    Public Function Ftp_Fichero_Tamaño(Servidor As String, Usuario As String, Password As String, Fichero As String) As Long
         Dim url = "http://" + Servidor + Fichero
         Dim req As WebRequest = WebRequest.Create("http://" + Servidor)
         req.Credentials = New NetworkCredential(Usuario, Password)
@@ -246,6 +246,7 @@ Module FtpBraletro
             Else
                 ErrorOut(lError, "FtpFindFirstFile", "Error al hacer dir remoto " & StrDirectory)
             End If
+            If Desconectar Then Desconecta()
             Return Nothing
         Else
             j = 0&
@@ -266,6 +267,7 @@ Module FtpBraletro
                     Else
                         ErrorOut(j, "InternetFindNextFile", "Error al hacer dir remoto " & StrDirectory & " en findnext")
                         InternetCloseHandle(hEnum)
+                        If Desconectar Then Desconecta()
                         Return Nothing
                     End If
                 End If
@@ -287,7 +289,7 @@ Module FtpBraletro
         Dim pszDir = Directorio
         Dim ftpUri As String = "ftp://" & Servidor
 
-        If Mid(Directorio, 1, 2) = "./" Then Directorio = Mid(Directorio, 2, Len(Directorio))
+        If Mid(pszDir, 1, 2) = "./" Then pszDir = Mid(pszDir, 2, Len(pszDir))
         Try
 
             Dim requestDir As FtpWebRequest = CType(WebRequest.Create(ftpUri & pszDir),  _
@@ -295,7 +297,7 @@ Module FtpBraletro
 
             requestDir.Credentials = New NetworkCredential(Usuario, Password)
             requestDir.Method = WebRequestMethods.Ftp.MakeDirectory
-            requestDir.GetResponse()
+            requestDir.GetResponse().Close()
         Catch e As Exception
             If Ejecutando_Tarea = False Then
                 MsgBox("error al crear carpeta " & Directorio & vbCrLf & e.Message.ToString)
@@ -325,7 +327,7 @@ Module FtpBraletro
         Dim Lerror As Integer
         Dim szDir As String
         If bActiveSession = False Then
-            If Abre_Internet() = False Then Exit Sub
+            If hOpen = 0 AndAlso Abre_Internet() = False Then Exit Sub
             Dim h As String
             Dim u As String
             Dim p As String
@@ -363,22 +365,24 @@ Module FtpBraletro
 
             ErrorOut(Lerror, "rdelete", "Error al borrar fichero " & Archivo)
         End If
+        If hconexion Then Desconecta()
 
 
     End Sub
 
     Public Sub ftp_renombra(ByRef pszDir As String, Archivo As String, NuevoArchivo As String, ByRef servidor As String, Conexion_Abierta As Boolean)
+        Dim hconexion As Boolean
         Dim Lerror As Integer
         Dim szDir As String
         If Not (bActiveSession And Conexion_Abierta) Then
-            If Abre_Internet() = False Then Exit Sub
+            If hOpen = 0 AndAlso Abre_Internet() = False Then Exit Sub
             Dim h As String
             Dim u As String
             Dim p As String
             h = ConfigurationManager.AppSettings("FtpServidor")
             u = ConfigurationManager.AppSettings("FtpUsuario")
             p = ConfigurationManager.AppSettings("FtpPassword")
-            ConectaFtp(h, u, p, Conexion_Abierta, True)
+            ConectaFtp(h, u, p, hconexion, True)
         End If
 
 
