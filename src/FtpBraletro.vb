@@ -74,15 +74,13 @@ Module FtpBraletro
 
     Public Function Ftp_Fichero_Tamaño(Servidor As String, Usuario As String, Password As String, Fichero As String) As Long
         Dim url = "http://" + Servidor + Fichero
-        Dim req As WebRequest = WebRequest.Create("http://" + Servidor)
-        req.Credentials = New NetworkCredential(Usuario, Password)
 
         Dim contentLength As Long = -1
         Try
 
             Dim request As WebRequest = WebRequest.Create(url)
             request.Method = "HEAD"
-            request.Credentials = req.Credentials
+            request.Credentials = New NetworkCredential(Usuario, Password)
 
             Using response As WebResponse = request.GetResponse()
                 contentLength = response.ContentLength
