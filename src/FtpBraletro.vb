@@ -290,17 +290,16 @@ Module FtpBraletro
         If Mid(pszDir, 1, 2) = "./" Then pszDir = Mid(pszDir, 2, Len(pszDir))
         Try
 
-            Dim requestDir As FtpWebRequest = CType(WebRequest.Create(ftpUri & pszDir),  _
-                                                                              FtpWebRequest)
+            Dim requestDir As FtpWebRequest = WebRequest.Create(ftpUri & pszDir)
 
             requestDir.Credentials = New NetworkCredential(Usuario, Password)
             requestDir.Method = WebRequestMethods.Ftp.MakeDirectory
             requestDir.GetResponse().Close()
         Catch e As Exception
             If Ejecutando_Tarea = False Then
-                MsgBox("error al crear carpeta " & Directorio & vbCrLf & e.Message.ToString)
+                MsgBox("error al crear carpeta " & Directorio & vbCrLf & e.Message)
             Else
-                Depura("#### ftp_mkdir : " & e.Message.ToString)
+                Depura("#### ftp_mkdir : " & e.Message)
             End If
         End Try
 
